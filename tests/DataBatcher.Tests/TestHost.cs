@@ -5,6 +5,9 @@ using System.IO;
 using System.Windows.Forms;
 using Callerel.DataBatcherModuleItf;
 
+// The dialogs run on the test thread, one test at a time.
+[assembly: Xunit.CollectionBehavior(DisableTestParallelization = true)]
+
 namespace Callerel.Tests
 {
 	/// <summary>
@@ -120,20 +123,26 @@ namespace Callerel.Tests
 		}
 
 		/// <summary>
-		/// Runs code that shows a modal dialog; the first time a dialog is active, onShown gets it.
+		/// Runs code that shows a modal dialog; once the dialog is visible, onShown gets it.
 		/// </summary>
 		public static T RunDialog<T>(Action<Form> onShown, Func<T> show)
 		{
 			bool done = false;
+			List<Form> before = new List<Form>();
+			foreach (Form form in Application.OpenForms)
+				before.Add(form);
 			EventHandler idle = null;
 			idle = delegate
 			{
-				Form form = Form.ActiveForm;
-				if (done || form == null || !form.Visible)
+				foreach (Form form in Application.OpenForms)
+				{
+					if (done || before.Contains(form) || !form.Visible)
+						continue;
+					done = true;
+					Application.Idle -= idle;
+					onShown(form);
 					return;
-				done = true;
-				Application.Idle -= idle;
-				onShown(form);
+				}
 			};
 			Application.Idle += idle;
 			try
