@@ -132,7 +132,7 @@ namespace Callerel.BatchFile {
 
                switch (fsisi.Status)
                {
-               case FileSetItemStatus.IsAFile:
+               case FileSetItemStatus.File:
                   {
                      //  Confirm that the file has a .bat or .cmd extension.
                      string  extension  = Path.GetExtension
@@ -285,7 +285,7 @@ namespace Callerel.BatchFile {
                   {
                   // An existing file will be overwritten; the read-only bit is cleared first,
                   // otherwise File.CreateText would fail.
-                  case FileSetItemStatus.IsAFile:
+                  case FileSetItemStatus.File:
                      {
                         //  Ensure that the file isn't read-only.
 
