@@ -179,7 +179,7 @@ Friend Class ModuleRuntime : Inherits ModuleIdentity : Implements IModuleRuntime
         services.LogMessage("Status = " & itemStatusInfo.StatusText)
 
         Select Case itemStatusInfo.Status
-          Case FileSetItemStatus.AvailableFile
+          Case FileSetItemStatus.File
             Try
               Dim fi As FileInfo = New FileInfo(resolvedPathname)
               ConvertFile(fi, outgoingFS, configSettings, destinationFolder, services)
@@ -193,11 +193,11 @@ Friend Class ModuleRuntime : Inherits ModuleIdentity : Implements IModuleRuntime
               End If
             End Try
 
-          Case FileSetItemStatus.MissingFile
+          Case FileSetItemStatus.DoesntExist
             ' A missing file is not an error; only wildcard items expand to several files.
             services.LogMessage("Ignored; to specify multiple files in a folder, use a wildcard specification.")
 
-          Case FileSetItemStatus.Wildcard
+          Case FileSetItemStatus.WildcardSpec
             ProcessWildcard(resolvedPathname, fsi.IncludeSubfolders, outgoingFS, configSettings, destinationFolder, services)
 
           Case Else
