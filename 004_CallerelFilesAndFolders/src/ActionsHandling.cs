@@ -641,7 +641,7 @@ namespace Callerel.FilesAndFolders
                         case FileSetItemStatus.Folder:
                             this.ProcessFolder(resolvedPathname, item.IncludeSubfolders, outgoingFS, services);
                             break;
-                        case FileSetItemStatus.WildcardFile:
+                        case FileSetItemStatus.WildcardSpec:
                             this.ProcessWildcard(resolvedPathname, item.IncludeSubfolders, outgoingFS, services);
                             break;
                         default:

@@ -9,34 +9,6 @@ using Callerel.DataBatcherModuleItf;
 
 namespace Callerel.FilesAndFolders
 	{
-	//*************************************************************************
-    //  Enum: OverwriteMode
-    //
-	/// <summary>
-	/// Specifies how the destination file should behave if it already exists.
-	/// </summary>
-	//*************************************************************************
-	enum OverwriteMode
-		{
-		/// <summary>
-		/// The destination file should always be overwritten by the source
-		/// file.
-		/// </summary>
-		Always,
-
-		/// <summary>
-		/// If the destination file already exists, it will be left alone and not
-		/// overwritten.
-		/// </summary>
-		Never,
-
-		/// <summary>
-		/// The destination file should never be overwritten unless the source
-		/// file is more recent than the destination file.
-		/// </summary>
-		IfLater
-		};
-
 
 	//*************************************************************************
 	//  Class: CopyAction
@@ -812,7 +784,7 @@ namespace Callerel.FilesAndFolders
 
 							break;
 
-						case FileSetItemStatus.WildcardSpecification:
+						case FileSetItemStatus.WildcardSpec:
 
 							try
 								{

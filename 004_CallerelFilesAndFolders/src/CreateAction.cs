@@ -225,7 +225,7 @@ namespace Callerel.FilesAndFolders
 					services.LogMessage("Status = " + statusInfo.StatusText);
 					switch (statusInfo.Status)
 					{
-						case FileSetItemStatus.NonExistent:
+						case FileSetItemStatus.DoesntExist:
 							if (fsItem.CreateAsFile)
 							{
 								try
@@ -272,10 +272,10 @@ namespace Callerel.FilesAndFolders
 								}
 							}
 							break;
-						case FileSetItemStatus.AlreadyExistsAsFile:
+						case FileSetItemStatus.File:
 							services.LogMessage("This file already exists.");
 							break;
-						case FileSetItemStatus.AlreadyExistsAsFolder:
+						case FileSetItemStatus.Folder:
 							services.LogMessage("This folder already exists.");
 							break;
 						default:

@@ -291,7 +291,7 @@ namespace Callerel.FilesAndFolders
                   outgoingFS, services);
               break;
 
-            case FileSetItemStatus.Wildcard:
+            case FileSetItemStatus.WildcardSpec:
               DeleteWildcard(resolvedPathname, fsi.IncludeSubfolders,
                   outgoingFS, services);
               break;

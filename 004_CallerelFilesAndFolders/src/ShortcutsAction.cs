@@ -333,7 +333,7 @@ namespace Callerel.FilesAndFolders
                     services.LogMessage("Status = " + statusInfo.StatusText);
                     switch (statusInfo.Status)
                     {
-                        case FileSetItemStatus.IsFile:
+                        case FileSetItemStatus.File:
                             if (m_ignoreFiles == true) services.LogMessage("Ignored.");
                             else
                             {
@@ -345,7 +345,7 @@ namespace Callerel.FilesAndFolders
                                 CreateShortcutToPath(pathname, true, shortcutLocation, outgoingFS, services);
                             }
                             break;
-                        case FileSetItemStatus.IsFolder:
+                        case FileSetItemStatus.Folder:
                             if (m_ignoreFolders == true) services.LogMessage("Ignored.");
                             else
                             {

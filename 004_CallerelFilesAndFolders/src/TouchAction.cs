@@ -642,7 +642,7 @@ namespace Callerel.FilesAndFolders
 						
 						// Wildcards are not filtered here; ProcessWildcard applies IgnoreFiles and
 						// IgnoreFolders to the individual matches.
-						case FileSetItemStatus.Wildcard:
+						case FileSetItemStatus.WildcardSpec:
 							ProcessWildcard(pathname, item.IncludeSubfolders, outgoingFS, services);
 							break;
 						

@@ -676,7 +676,7 @@ namespace Callerel.FilesAndFolders
 			this.groupBox1.Size = new System.Drawing.Size(568, 287);
 			this.groupBox1.TabIndex = 0;
 			this.groupBox1.TabStop = false;
-			this.groupBox1.Text = "Files to change the attributes of";
+			this.groupBox1.Text = "Files to touch";
 			// 
 			// label1
 			// 
