@@ -315,6 +315,30 @@ namespace Callerel.FilesAndFolders
 					return result;
 				}
 			}
+			if (action is CreateAction)
+			{
+				using (CreateActionDlg dlg = new CreateActionDlg())
+				{
+					dlg.SetData((CreateAction)action, m_services);
+					if (dlg.ShowDialog(this) != DialogResult.OK)
+						return null;
+					CreateAction result;
+					dlg.GetData(out result);
+					return result;
+				}
+			}
+			if (action is DeleteAction)
+			{
+				using (DeleteActionDlg dlg = new DeleteActionDlg())
+				{
+					dlg.SetData((DeleteAction)action, m_services);
+					if (dlg.ShowDialog(this) != DialogResult.OK)
+						return null;
+					DeleteAction result;
+					dlg.GetData(out result);
+					return result;
+				}
+			}
 			if (action is ShortcutsAction)
 			{
 				using (ShortcutsActionDlg dlg = new ShortcutsActionDlg())
@@ -323,6 +347,18 @@ namespace Callerel.FilesAndFolders
 					if (dlg.ShowDialog(this) != DialogResult.OK)
 						return null;
 					ShortcutsAction result;
+					dlg.GetData(out result);
+					return result;
+				}
+			}
+			if (action is AttributesAction)
+			{
+				using (AttributesActionDlg dlg = new AttributesActionDlg())
+				{
+					dlg.SetData((AttributesAction)action, m_services);
+					if (dlg.ShowDialog(this) != DialogResult.OK)
+						return null;
+					AttributesAction result;
 					dlg.GetData(out result);
 					return result;
 				}
@@ -339,7 +375,6 @@ namespace Callerel.FilesAndFolders
 					return result;
 				}
 			}
-			// The other kinds have no dialog of their own: they go in with their settings as they are.
 			return action;
 		}
 

@@ -228,26 +228,33 @@ namespace Callerel.Tests
 		public void ConfigDialogAddsEditsAndRemovesActions()
 		{
 			ConfigServices services = new ConfigServices();
+			string[] names = { "Create Files", "Copy Files", "Create Files", "Delete Files", "Create Shortcuts to Files", "Change Attributes of Files", "Touch Files" };
 			string result = TestHost.ShowStepConfiguration(Dll, Ns, ActionsXml(ActionXml("Create", "", ""), ActionXml("Delete", "", "")), services, delegate(Form dialog)
 			{
 				ListView actions = TestHost.Find<ListView>(dialog, "actionsLV");
 				Assert.Equal("Files to create = files supplied by the previous step.", actions.Items[0].SubItems[1].Text);
 				actions.Items[1].Selected = true;
 				TestHost.Click(dialog, "removeBtn");
-				TestHost.Find<ComboBox>(dialog, "kindCombo").SelectedIndex = 0;
-				TestHost.RunDialog(delegate(Form copyDialog)
+				// Each kind is added through its own dialog.
+				for (int kind = 0; kind < 6; kind++)
 				{
-					TestHost.Find<TextBox>(copyDialog, "destinationPathTB").Text = "backup";
-					TestHost.Click(copyDialog, "okBtn");
-				}, delegate { TestHost.Click(dialog, "addBtn"); return 0; });
-				Assert.Equal("Copy Files", actions.Items[1].Text);
+					TestHost.Find<ComboBox>(dialog, "kindCombo").SelectedIndex = kind;
+					TestHost.RunDialog(delegate(Form actionDialog)
+					{
+						if (kind == 0)
+							TestHost.Find<TextBox>(actionDialog, "destinationPathTB").Text = "backup";
+						TestHost.Click(actionDialog, "okBtn");
+					}, delegate { TestHost.Click(dialog, "addBtn"); return 0; });
+					Assert.Equal(names[kind + 1], actions.Items[kind + 1].Text);
+				}
 				TestHost.Click(dialog, "helpBtn");
 				TestHost.Click(dialog, "okBtn");
 			});
 			Assert.Equal(new[] { "FilesAndFoldersModule_ConfigDlg" }, services.HelpPages.ToArray());
 			Assert.StartsWith("<Actions Version=\"1.0\"><Action><Create>", result);
 			Assert.Contains("</Create></Action><Action><Copy OverwriteMode=\"Always\"><Source IncomingFileSet=\"True\">", result);
-			Assert.Contains("<Destination FolderPathname=\"backup\" /></Copy></Action></Actions>", result);
+			Assert.Contains("<Destination FolderPathname=\"backup\" /></Copy></Action><Action><Create>", result);
+			Assert.Contains("</Attributes></Action><Action><Touch>", result);
 		}
 
 		[Fact]
@@ -301,6 +308,57 @@ namespace Callerel.Tests
 				TestHost.Click(dialog, "okBtn");
 			});
 			Assert.Equal(ActionsXml(ActionXml("Touch", "", options.Replace("Minutes=\"0\"", "Minutes=\"30\""))), result);
+		}
+	
+		[Fact]
+		public void CreateDialogReturnsWhatItShows()
+		{
+			ConfigServices services = new ConfigServices();
+			string result = EditFirstAction(ActionsXml(ActionXml("Create", "", "", new FileSetItem("new", false, false))), services, delegate(Form dialog)
+			{
+				Assert.True(TestHost.Find<RadioButton>(dialog, "sourceFilesRB").Checked);
+				Assert.Equal("new", TestHost.Find<FileSetUC>(dialog, "sourceFileSetUC").FileSet[0].Pathname);
+				TestHost.Find<TextBox>(dialog, "pathnameTB").Text = "more.txt";
+				TestHost.Click(dialog, "addBtn");
+				TestHost.Click(dialog, "helpBtn");
+				TestHost.Click(dialog, "okBtn");
+			});
+			Assert.Equal(ActionsXml(ActionXml("Create", "", "", new FileSetItem("new", false, false), new FileSetItem("more.txt"))), result);
+			Assert.Equal(new[] { "FilesAndFoldersModule_CreateActionDlg" }, services.HelpPages.ToArray());
+		}
+
+		[Fact]
+		public void DeleteDialogReturnsWhatItShows()
+		{
+			string result = EditFirstAction(ActionsXml(ActionXml("Delete", "", "<Options DeleteReadOnly=\"True\" />", new FileSetItem("old"))), new ConfigServices(), delegate(Form dialog)
+			{
+				Assert.True(TestHost.Find<CheckBox>(dialog, "forceDeleteCB").Checked);
+				TestHost.Find<CheckBox>(dialog, "forceDeleteCB").Checked = false;
+				TestHost.Find<RadioButton>(dialog, "incomingFileSetRB").Checked = true;
+				TestHost.Click(dialog, "okBtn");
+			});
+			Assert.Equal(ActionsXml(ActionXml("Delete", "", "<Options DeleteReadOnly=\"False\" />", new FileSetItem("old")))
+				.Replace("IncomingFileSet=\"False\"", "IncomingFileSet=\"True\""), result);
+		}
+
+		[Fact]
+		public void AttributesDialogShowsTheThreeStates()
+		{
+			string options = "<Options ChangeFiles=\"False\" ReadOnlyAttrib=\"1\" ArchiveAttrib=\"-1\" SystemAttrib=\"0\" HiddenAttrib=\"1\" />";
+			string result = EditFirstAction(ActionsXml(ActionXml("Attributes", "", options)), new ConfigServices(), delegate(Form dialog)
+			{
+				Assert.True(TestHost.Find<RadioButton>(dialog, "foldersRB").Checked);
+				Assert.Equal(CheckState.Checked, TestHost.Find<CheckBox>(dialog, "readOnlyCB").CheckState);
+				Assert.Equal(CheckState.Unchecked, TestHost.Find<CheckBox>(dialog, "archiveCB").CheckState);
+				Assert.Equal(CheckState.Indeterminate, TestHost.Find<CheckBox>(dialog, "systemCB").CheckState);
+				TestHost.Find<RadioButton>(dialog, "filesRB").Checked = true;
+				TestHost.Find<CheckBox>(dialog, "readOnlyCB").CheckState = CheckState.Indeterminate;
+				TestHost.Find<CheckBox>(dialog, "systemCB").CheckState = CheckState.Unchecked;
+				TestHost.Find<CheckBox>(dialog, "hiddenCB").CheckState = CheckState.Checked;
+				TestHost.Click(dialog, "okBtn");
+			});
+			Assert.Equal(ActionsXml(ActionXml("Attributes", "",
+				"<Options ChangeFiles=\"True\" ReadOnlyAttrib=\"0\" ArchiveAttrib=\"-1\" SystemAttrib=\"-1\" HiddenAttrib=\"1\" />")), result);
 		}
 	}
 }
