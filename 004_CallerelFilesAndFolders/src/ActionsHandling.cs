@@ -824,10 +824,9 @@ namespace Callerel.FilesAndFolders
             try
             {
                 // The wildcard is split into its folder part and its pattern part. For example,
-                // "C:\Data\*.txt" gives "C:\Data" and "*.txt". The +1 skips the separator between
-                // them.
+                // "C:\Data\*.txt" gives "C:\Data" and "*.txt".
                 string parentFolder = Path.GetDirectoryName(wildcard);
-                string filename = wildcard.Substring(parentFolder.Length+1);
+                string filename = Path.GetFileName(wildcard);
 
                 DirectoryInfo parentFolderInfo = new DirectoryInfo(parentFolder);
                 if (m_changeFiles)

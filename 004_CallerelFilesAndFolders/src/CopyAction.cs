@@ -799,11 +799,8 @@ namespace Callerel.FilesAndFolders
                                     DirPath
                                     ));
 
-								// Assumes the directory part is followed by exactly one separator;
-								// for a root such as 'C:\*.txt', GetDirectoryName returns 'C:\'
-								// and the +1 cuts off the first pattern character.
-								string SearchPattern = strNewPathname.Substring(
-									DirPath.Length + 1);
+								// The name part, also for a root such as 'C:\*.txt'.
+								string SearchPattern = Path.GetFileName(strNewPathname);
 
                                 services.LogMessage(
                                     "Search pattern = " + SearchPattern);
