@@ -779,9 +779,9 @@ namespace Callerel.FilesAndFolders
                     if (origAttrib != folderInfo.Attributes)
                     {
                         services.LogMessage(string.Format(CultureInfo.InvariantCulture, "Changed the attributes of '{0}'.", pathname));
-                        // The folder is passed on with false as the second argument, so later
-                        // steps get just this folder and not its subfolders.
-                        outgoingFS.Add(new FileSetItem(pathname, false));
+                        // The folder is passed on as a folder without its subfolders, so later
+                        // steps get just this folder.
+                        outgoingFS.Add(new FileSetItem(pathname, false, false));
                         services.LogMessage("Folder pathname added to the step's outgoing FileSet.");
                     }
                     else

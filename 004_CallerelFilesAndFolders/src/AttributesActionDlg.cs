@@ -267,7 +267,7 @@ namespace Callerel.FilesAndFolders
             this.Name = "AttributesActionDlg";
             this.ShowInTaskbar = false;
             this.StartPosition = System.Windows.Forms.FormStartPosition.CenterParent;
-            this.Text = "Create Files";
+            this.Text = "Change Attributes of Files";
             this.Load += new System.EventHandler(this.AttributesActionDlg_Load);
             this.HelpRequested += new System.Windows.Forms.HelpEventHandler(this.AttributesActionDlg_HelpRequested);
             this.groupBox2.ResumeLayout(false);

@@ -197,7 +197,7 @@ namespace Callerel.FilesAndFolders
             this.Name = "DeleteActionDlg";
             this.ShowInTaskbar = false;
             this.StartPosition = System.Windows.Forms.FormStartPosition.CenterParent;
-            this.Text = "Create Files";
+            this.Text = "Delete Files";
             this.Load += new System.EventHandler(this.DeleteActionDlg_Load);
             this.HelpRequested += new System.Windows.Forms.HelpEventHandler(this.DeleteActionDlg_HelpRequested);
             this.groupBox2.ResumeLayout(false);

@@ -742,10 +742,9 @@ namespace Callerel.FilesAndFolders
 				if (TouchFileOrFolder(di))
 				{
 					services.LogMessage(string.Format(CultureInfo.InvariantCulture, "Touched folder '{0}'.", di.FullName));
-					// The second argument presumably sets IncludeSubfolders to false, so each
-					// touched folder is passed on alone; subfolders that were touched get their
-					// own entries.
-					outgoingFS.Add(new FileSetItem(di.FullName, false));
+					// Passed on as a folder without its subfolders, so each touched folder is
+					// passed on alone; subfolders that were touched get their own entries.
+					outgoingFS.Add(new FileSetItem(di.FullName, false, false));
 					services.LogMessage("Folder pathname added to the step's outgoing FileSet.");
 				}
 				else

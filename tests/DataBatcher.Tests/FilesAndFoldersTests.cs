@@ -152,13 +152,17 @@ namespace Callerel.Tests
 		{
 			string file = Make("a.txt", "x");
 			string folder = Path.Combine(m_work, "f");
-			Directory.CreateDirectory(folder);
+			Make(Path.Combine("f", "g", "b.txt"), "b");
 			File.SetLastWriteTime(file, new DateTime(2010, 6, 1, 8, 0, 0));
 			FileSet result = Run(ActionsXml(ActionXml("Touch", "",
 				"<Options IgnoreFolders=\"False\" TouchMode=\"SetSpecifiedDateTime\" SetDate=\"True\" Date=\"2020-03-05T00:00:00\" SetTime=\"False\" />")),
 				new RuntimeServices(m_work), file, folder);
 			Assert.Equal(new DateTime(2020, 3, 5, 8, 0, 0), File.GetLastWriteTime(file));
-			Assert.Equal(new[] { "a.txt", "f" }, Relative(result));
+			Assert.Equal(new[] { "a.txt", "f", Path.Combine("f", "g") }, Relative(result));
+
+			// A following step sees each touched folder once, without its subfolders.
+			FileSet copied = TestHost.RunStep(Dll, Ns, ActionsXml(ActionXml("Copy", "", "<Destination FolderPathname=\"out\" />")), result, new RuntimeServices(m_work));
+			Assert.Equal(new[] { Path.Combine("out", "a.txt"), Path.Combine("out", "b.txt") }, Relative(copied));
 
 			Run(ActionsXml(ActionXml("Touch", "", "<Options TouchMode=\"ModifyCurrentDateTime\" Days=\"-1\" Hours=\"2\" />",
 				new FileSetItem("*.txt", true, false))), new RuntimeServices(m_work));
