@@ -277,6 +277,13 @@ Friend Class ModuleRuntime : Inherits ModuleIdentity : Implements IModuleRuntime
     Try
       ' GDI+ keeps the source file locked while the Bitmap is alive, so the Finally disposes it.
       bm = New Bitmap(imageFile.FullName)
+      ' Mono's GDI+ can't write an indexed (palette) bitmap as TIFF and writes a broken palette
+      ' for it as BMP, so such a bitmap is saved from a non-indexed copy.
+      If (bm.PixelFormat And PixelFormat.Indexed) <> 0 Then
+        Dim indexed As Bitmap = bm
+        bm = New Bitmap(indexed)
+        indexed.Dispose()
+      End If
       ' Save throws on failure, so the log line and the Add below run only for files actually
       ' written.
       bm.Save(destPathname, GetImageFormat(configSettings.TargetFormat))

@@ -40,15 +40,17 @@ Public Class ImageConversionTests
     Dim incoming As New FileSet
     incoming.Add(MakeImage(Path.Combine(work, "src", "red.png"), ImageFormat.Png))
     incoming.Add(MakeImage(Path.Combine(work, "src", "green.bmp"), ImageFormat.Bmp))
+    ' A GIF decodes to an indexed (palette) bitmap.
+    incoming.Add(MakeImage(Path.Combine(work, "src", "blue.gif"), ImageFormat.Gif))
     File.WriteAllText(Path.Combine(work, "src", "notes.txt"), "not an image")
     incoming.Add(New FileSetItem(Path.Combine(work, "src", "notes.txt")))
 
     Dim cases(,) As Object = { _
-        {"BMP", ImageFormat.Bmp, New String() {"red.bmp"}}, _
+        {"BMP", ImageFormat.Bmp, New String() {"red.bmp", "blue.bmp"}}, _
         {"GIF", ImageFormat.Gif, New String() {"red.gif", "green.gif"}}, _
-        {"JPEG", ImageFormat.Jpeg, New String() {"red.jpeg", "green.jpeg"}}, _
-        {"PNG", ImageFormat.Png, New String() {"green.png"}}, _
-        {"TIFF", ImageFormat.Tiff, New String() {"red.tiff", "green.tiff"}}}
+        {"JPEG", ImageFormat.Jpeg, New String() {"red.jpeg", "green.jpeg", "blue.jpeg"}}, _
+        {"PNG", ImageFormat.Png, New String() {"green.png", "blue.png"}}, _
+        {"TIFF", ImageFormat.Tiff, New String() {"red.tiff", "green.tiff", "blue.tiff"}}}
     For i As Integer = 0 To cases.GetUpperBound(0)
       Dim services As New RuntimeServices(work)
       Dim destination As String = Path.Combine(work, "out", cases(i, 0))
@@ -58,18 +60,19 @@ Public Class ImageConversionTests
         expected.Add(Path.Combine(destination, name))
         Using converted As Image = Image.FromFile(Path.Combine(destination, name))
           Assert.Equal(CType(cases(i, 1), ImageFormat).Guid, converted.RawFormat.Guid)
+          Assert.Equal(New Size(6, 4), converted.Size)
         End Using
       Next
       Assert.Equal(expected.ToArray(), Pathnames(result))
       Assert.Contains("Ignored; the file isn't a supported image file.", services.Log)
-      If expected.Count = 1 Then
+      If expected.Count = 2 Then
         Assert.Contains("Ignored; the file is already in the target format.", services.Log)
       End If
       Assert.Contains(String.Format("Creating destination folder '{0}'", destination), services.Log)
     Next
 
     Dim jpg As FileSet = RunStep(Config("JPEG", "").Replace("""Jpeg""", """Jpg"""), incoming, New RuntimeServices(work))
-    Assert.Equal(New String() {Path.Combine(work, "red.jpg"), Path.Combine(work, "green.jpg")}, Pathnames(jpg))
+    Assert.Equal(New String() {Path.Combine(work, "red.jpg"), Path.Combine(work, "green.jpg"), Path.Combine(work, "blue.jpg")}, Pathnames(jpg))
   End Sub
 
   <Fact>
