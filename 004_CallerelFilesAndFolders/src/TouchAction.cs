@@ -742,8 +742,8 @@ namespace Callerel.FilesAndFolders
 				if (TouchFileOrFolder(di))
 				{
 					services.LogMessage(string.Format(CultureInfo.InvariantCulture, "Touched folder '{0}'.", di.FullName));
-					// Passed on as a folder without its subfolders, so each touched folder is
-					// passed on alone; subfolders that were touched get their own entries.
+					// Passed on as a folder without its subfolders, so each touched folder stands
+					// alone; subfolders that were touched get their own entries.
 					outgoingFS.Add(new FileSetItem(di.FullName, false, false));
 					services.LogMessage("Folder pathname added to the step's outgoing FileSet.");
 				}
