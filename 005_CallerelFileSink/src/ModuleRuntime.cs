@@ -59,14 +59,12 @@ namespace Callerel.FileSink
 			foreach (Action action in cfg)
 			{
 				action.Execute(services, incomingFileSet);
-				// Progress is reported before the counter increments, so after the first of 4
-				// actions it shows 0%, not 25%; the final call after the loop brings it to 100.
+				curActionNum++;
 				services.Progress((int)(((float)curActionNum / (float)totalNumActions) * 100.0f));
 				if (services.IsCancelledOrTerminated)
 				{
 					return incomingFileSet;
 				}
-				curActionNum++;
 			}
 			// Guards against dividing by zero when the configuration holds no actions.
 			if (totalNumActions > 0)

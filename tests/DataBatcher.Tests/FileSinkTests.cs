@@ -38,6 +38,8 @@ namespace Callerel.Tests
 			FileSet saved = new FileSet();
 			saved.LoadFromFile(Path.Combine(work, "out", "list.dbfs"));
 			Assert.Equal(new[] { "a.txt", "b.txt" }, LibraryTests.Pathnames(saved));
+			// Two actions: 50 after the first, 100 after the second (and once more after the loop).
+			Assert.Equal(new[] { 50, 100, 100 }, services.Percentages.ToArray());
 
 			TestHost.RunStep(Dll, Ns, Config("names", true, Path.Combine("out", "list"), true, true), Incoming("c.txt"), services);
 			Assert.Equal(new[] { "a.txt", "b.txt", "c.txt" }, File.ReadAllLines(Path.Combine(work, "names.txt")));

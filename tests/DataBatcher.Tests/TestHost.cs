@@ -173,6 +173,7 @@ namespace Callerel.Tests
 	internal class RuntimeServices : IModuleRuntimeServices
 	{
 		public List<string> Log = new List<string>();
+		public List<int> Percentages = new List<int>();
 		public string WorkFolder;
 		public bool ErrorsAreFatal;
 		public bool WarningsAreFatal;
@@ -217,7 +218,7 @@ namespace Callerel.Tests
 		public void EndLogActivity() { Log.Add("[end]"); }
 		public void Progress(string task, int percentageComplete) { }
 		public void Progress(string task) { }
-		public void Progress(int percentageComplete) { }
+		public void Progress(int percentageComplete) { Percentages.Add(percentageComplete); }
 	}
 
 
