@@ -147,10 +147,17 @@ namespace Callerel.DataBatcherModuleItf
 		{
 			if (index < 0 || index >= m_items.Count)
 				throw new ArgumentOutOfRangeException("index", "The index is out of range.");
-			// Assigning the same instance is a no-op and does not dirty the set. The Parent of the
-			// new item and of the displaced item is left as it was.
+			if (item == null)
+				throw new ArgumentNullException("item");
+			// Assigning the same instance is a no-op and does not dirty the set. Otherwise the new
+			// item, which must not belong to a FileSet yet, takes over the position and the
+			// displaced item is detached.
 			if (!(Object.ReferenceEquals(item, m_items[index])))
 			{
+				if (item.Parent != null)
+					throw new ArgumentException("The item already belongs to a FileSet.", "item");
+				((FileSetItem)m_items[index]).Parent = null;
+				item.Parent = this;
 				m_items[index] = item;
 				this.Modified = true;
 			}
@@ -474,9 +481,9 @@ namespace Callerel.DataBatcherModuleItf
 			XmlElement rootElement = doc.DocumentElement;
 			if (rootElement.Name != @"DataBatcherFileSet")
 				throw new DBModuleItfException(@"The name of the root element is invalid (should be ""DataBatcherFileSet"").");
-			// Loaded items are appended to any existing items, since nothing is cleared first.
-			// They go straight into m_items, so duplicates and the ownership check are not
-			// enforced, and no events fire until the final Modified = false.
+			// Loaded items replace any existing items. They go straight into m_items, so
+			// duplicates and the ownership check are not enforced.
+			Reset();
 			XmlNodeList itemElementList = rootElement.SelectNodes("Items/Item");
 			foreach (XmlNode n in itemElementList)
 			{

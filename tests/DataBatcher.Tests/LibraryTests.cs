@@ -28,6 +28,9 @@ namespace Callerel.Tests
 			Assert.Equal("a.txt", loaded[0].Pathname);
 			Assert.False(loaded[0].IncludeSubfolders);
 			Assert.False(loaded[1].CreateAsFile);
+			// Loading again replaces the items.
+			loaded.LoadFromFile(pathname);
+			Assert.Equal(2, loaded.Count);
 
 			FileSet more = new FileSet();
 			more.Add(new FileSetItem("a.txt"));
@@ -73,6 +76,13 @@ namespace Callerel.Tests
 			clone[0].Pathname = "changed";
 			Assert.Equal(@"C:\A.txt", second[0].Pathname);
 			Assert.Throws<ArgumentOutOfRangeException>(delegate { second.Remove(new FileSetItem("x")); });
+
+			// A replaced item is detached and its replacement owned.
+			FileSetItem displaced = second[0];
+			FileSetItem replacement = new FileSetItem("b.txt");
+			second.SetItemAtIndex(replacement, 0);
+			Assert.True(second.Contains(replacement));
+			Assert.Equal(0, first.Add(displaced));
 		}
 
 		[Fact]
