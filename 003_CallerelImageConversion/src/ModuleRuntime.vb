@@ -275,6 +275,11 @@ Friend Class ModuleRuntime : Inherits ModuleIdentity : Implements IModuleRuntime
 
     Dim bm As Bitmap = Nothing
     Try
+      ' A file this step already wrote, from a same-named source in another folder, is kept.
+      If outgoingFS.Contains(destPathname) Then
+        Throw New ImageConversionException(String.Format(CultureInfo.InvariantCulture, _
+            "The step has already written '{0}' from another file.", destPathname))
+      End If
       ' GDI+ keeps the source file locked while the Bitmap is alive, so the Finally disposes it.
       bm = New Bitmap(imageFile.FullName)
       ' Mono's GDI+ can't write an indexed (palette) bitmap as TIFF and writes a broken palette

@@ -73,6 +73,14 @@ Public Class ImageConversionTests
 
     Dim jpg As FileSet = RunStep(Config("JPEG", "").Replace("""Jpeg""", """Jpg"""), incoming, New RuntimeServices(work))
     Assert.Equal(New String() {Path.Combine(work, "red.jpg"), Path.Combine(work, "green.jpg"), Path.Combine(work, "blue.jpg")}, Pathnames(jpg))
+
+    ' A same-named source in another folder doesn't replace a file the step wrote.
+    Dim twice As New RuntimeServices(work)
+    Dim other As FileSetItem = MakeImage(Path.Combine(work, "other", "red.png"), ImageFormat.Png)
+    jpg = RunStep(Config("JPEG", "once", incoming(0).Clone(), other), New FileSet, twice)
+    Assert.Equal(New String() {Path.Combine(work, "once", "red.jpeg")}, Pathnames(jpg))
+    Assert.Contains(String.Format("ERROR Failed to convert file '{0}'.  The step has already written '{1}' from another file.", _
+        other.Pathname, Path.Combine(work, "once", "red.jpeg")), twice.Log)
   End Sub
 
   <Fact>
