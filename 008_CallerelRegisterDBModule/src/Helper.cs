@@ -80,12 +80,12 @@ namespace Callerel.RegisterDBModule
 				System.Text.StringBuilder builder = new System.Text.StringBuilder();
 				StringWriter writer = new StringWriter(builder, CultureInfo.InvariantCulture);
 				XmlTextWriter xmlWriter = new XmlTextWriter(writer);
-				// GetBuffer returns the stream's whole underlying byte array, so the serializer is
-				// built for byte[]. XmlSerializer writes a byte[] as base64 text inside a single
-				// root element.
-				XmlSerializer serializer = new XmlSerializer(stream.GetBuffer().GetType());
+				// ToArray returns only the bytes written, without the stream's unused capacity.
+				// XmlSerializer writes a byte[] as base64 text inside a single root element.
+				byte[] bytes = stream.ToArray();
+				XmlSerializer serializer = new XmlSerializer(bytes.GetType());
 
-				serializer.Serialize(xmlWriter, stream.GetBuffer());
+				serializer.Serialize(xmlWriter, bytes);
 				xmlWriter.Close();
 
 				string s = builder.ToString();

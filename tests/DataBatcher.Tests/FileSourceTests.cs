@@ -1,5 +1,6 @@
 using System;
 using System.IO;
+using System.Text.RegularExpressions;
 using System.Windows.Forms;
 using Callerel.DataBatcherModuleItf;
 using Xunit;
@@ -42,6 +43,9 @@ namespace Callerel.Tests
 			Assert.Contains("Name=\"File Source\" ID=\"" + Id + "\" Version=\"1.0.0.0\"", text);
 			Assert.Contains("ConfigAssembly=\"" + Path.Combine(folder, Dll) + "\"", text);
 			Assert.Matches("<Icon32>R0lGOD[^<]+</Icon32>", text);
+			// The stored GIF ends with its trailer byte, with nothing after it.
+			byte[] icon = Convert.FromBase64String(Regex.Match(text, "<Icon16>([^<]+)</Icon16>").Groups[1].Value);
+			Assert.Equal(0x3B, icon[icon.Length - 1]);
 
 			// The engine stand-in checks the cached values against the module itself.
 			Assert.Equal(0, TestHost.Run(Path.Combine(folder, "DataBatcher.exe"), "check", out output));
