@@ -554,9 +554,11 @@ namespace Callerel.FilesAndFolders
 
             services.Progress("Changing the attributes of files");
 
+            // Read-only isn't changed on folders; the setting itself is kept.
+            int readOnly = m_readOnly;
             if (!m_changeFiles)
             {
-                m_readOnly = 0;
+                readOnly = 0;
             }
 
             services.StartLogActivity("Changing the attributes of files");
@@ -577,7 +579,7 @@ namespace Callerel.FilesAndFolders
                 services.EndLogActivity();
                 return;
             }
-            if (m_readOnly == 0 && m_archive == 0 && m_system == 0 && m_hidden == 0)
+            if (readOnly == 0 && m_archive == 0 && m_system == 0 && m_hidden == 0)
             {
                 services.LogMessage("None of the 4 attributes are set to be changed.");
                 services.EndLogActivity();

@@ -1135,7 +1135,7 @@ namespace Callerel.FilesAndFolders
 						{
                         // Files of this folder go straight into destFolder, and includeSubfolders
                         // is false here so only files are walked; a failure to list them is
-                        // swallowed so the subfolders are still tried.
+                        // logged, and unless errors are fatal the subfolders are still tried.
                         this.CopyFileSystemInfos(
 							infoFolder.GetFiles(),
 							destFolder,
@@ -1144,8 +1144,17 @@ namespace Callerel.FilesAndFolders
 							services
 							);
                         }
-					catch
-						{}
+					catch (Exception e)
+						{
+                        services.LogErrorMessage(String.Format(CultureInfo.InvariantCulture,
+                            "Failed to copy the files of folder '{0}'.  {1}", infoFolder.FullName, e.Message));
+
+						if (services.TreatErrorsAsFatal)
+							{
+							services.TerminateJob();
+							return;
+							}
+						}
 
 					if (services.IsCancelledOrTerminated)
 						break;
@@ -1164,8 +1173,16 @@ namespace Callerel.FilesAndFolders
 						{
 						subfolders = infoFolder.GetDirectories();
 						}
-					catch
+					catch (Exception e)
 						{
+                        services.LogErrorMessage(String.Format(CultureInfo.InvariantCulture,
+                            "Failed to list the subfolders of folder '{0}'.  {1}", infoFolder.FullName, e.Message));
+
+						if (services.TreatErrorsAsFatal)
+							{
+							services.TerminateJob();
+							return;
+							}
 						subfolders = new DirectoryInfo[0];
 						}
 

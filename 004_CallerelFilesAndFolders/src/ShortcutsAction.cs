@@ -266,9 +266,9 @@ namespace Callerel.FilesAndFolders
             // passed on and replaced per item.
             if (m_createInSameLocation == false)
             {
-                shortcutLocation = m_shortcutLocation;
+                shortcutLocation = ShortcutLocation;
                 // An empty location falls back to the job's work folder.
-                if (m_shortcutLocation.Length == 0)
+                if (ShortcutLocation.Length == 0)
                 {
                     shortcutLocation = services.WorkFolderPathname;
                     services.LogMessage(String.Format(CultureInfo.InvariantCulture, "Resolved the shortcut location folder to '{0}'.", shortcutLocation));
