@@ -422,6 +422,7 @@ namespace Callerel.BatchFile {
          }
          finally
          {
+            proc.Dispose();
             if (autoDelete)
             {
                try
