@@ -610,12 +610,11 @@ namespace Callerel.PowerShell
                 if (pipeline != null)
                     pipeline.Dispose();
 
-                // An opened runspace is released with Close(). Dispose() is called only when
-                // Open() never succeeded. The flag exists because a non-null runspace does not
-                // mean it was opened.
+                // An opened runspace is closed, then every runspace is disposed. The flag exists
+                // because a non-null runspace does not mean it was opened.
                 if (runspaceIsOpen)
                     runspace.Close();
-                else if (runspace != null)
+                if (runspace != null)
                     runspace.Dispose();
 
                 // Pairs with the StartLogActivity("PowerShell script") made before the try, on
