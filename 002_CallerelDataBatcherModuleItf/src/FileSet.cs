@@ -682,6 +682,7 @@ namespace Callerel.DataBatcherModuleItf
 					// If the item object belongs to another FileSet, we need to make a copy of it.
 					if (item.Parent != null)
 						item = item.Clone();
+					((FileSetItem)m_items[index]).Parent = null;
 					item.Parent = this;
 					m_items[index] = item;
 					this.Modified = true;
@@ -693,6 +694,7 @@ namespace Callerel.DataBatcherModuleItf
 				{
 					// We found a string.					
 					item = new FileSetItem(pathname);
+					((FileSetItem)m_items[index]).Parent = null;
 					item.Parent = this;
 					m_items[index] = item;
 					this.Modified = true;

@@ -1,4 +1,5 @@
 using System;
+using System.Collections;
 using System.Collections.Generic;
 using System.Drawing;
 using System.IO;
@@ -83,6 +84,8 @@ namespace Callerel.Tests
 			second.SetItemAtIndex(replacement, 0);
 			Assert.True(second.Contains(replacement));
 			Assert.Equal(0, first.Add(displaced));
+			((IList)second)[0] = "c.txt";
+			Assert.Equal(0, new FileSet().Add(replacement));
 		}
 
 		[Fact]
