@@ -248,10 +248,10 @@ public sealed class FileSetItem : ICloneable
 
 		if (!Path.IsPathRooted(resolvedPathname))
 		{
-// Without a usable base folder a relative pathname can't be checked on disk, so the result only
-// records whether it is a wildcard or a plain relative pathname.
-if (relativeFolderPathname == null || relativeFolderPathname.Length == 0 ||
-relativeFolderPathname.IndexOfAny(Path.GetInvalidPathChars()) >= 0)
+			// Without a usable base folder a relative pathname can't be checked on disk, so the result
+			// only records whether it is a wildcard or a plain relative pathname.
+			if (relativeFolderPathname == null || relativeFolderPathname.Length == 0 ||
+				relativeFolderPathname.IndexOfAny(Path.GetInvalidPathChars()) >= 0)
 			{
 				FileSetItemStatus status = (looksLikeAWildcardSpec? FileSetItemStatus.WildcardSpec: FileSetItemStatus.RelativePathname);
 				m_statusInfo = new FileSetItemStatusInfo(m_pathname, resolvedPathname, null, status);

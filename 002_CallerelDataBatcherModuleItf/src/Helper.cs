@@ -310,24 +310,24 @@ namespace Callerel.DataBatcherModuleItf
             string desktop = Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory);
 
             // Special pathnames are case-insensitive.
-            string upperPathname = pathname.ToLowerInvariant();
+            string lowerPathname = pathname.ToLowerInvariant();
 
             // Process special pathnames.
-            if (upperPathname == "%my documents%") {
+            if (lowerPathname == "%my documents%") {
                 return myDocuments;
             }
             // The token must be the whole prefix and be followed by a backslash. A forward slash,
             // as in "%desktop%/x", is not matched and the pathname is returned unchanged.
-            if (upperPathname.StartsWith("%my documents%\\", StringComparison.OrdinalIgnoreCase)) {
+            if (lowerPathname.StartsWith("%my documents%\\", StringComparison.OrdinalIgnoreCase)) {
                 // 15 is the length of "%my documents%\", so "%My Documents%\a\b.txt" becomes the
                 // Documents folder combined with "a\b.txt". The original text is cut, so the case
                 // of the remainder is kept.
                 return Path.Combine(myDocuments, pathname.Substring(15));
             }
-            if (upperPathname == "%desktop%") {
+            if (lowerPathname == "%desktop%") {
                 return desktop;
             }
-            if (upperPathname.StartsWith("%desktop%\\", StringComparison.OrdinalIgnoreCase)) {
+            if (lowerPathname.StartsWith("%desktop%\\", StringComparison.OrdinalIgnoreCase)) {
                 // 10 is the length of "%desktop%\"; the same prefix rule applies.
                 return Path.Combine(desktop, pathname.Substring(10));
             }
@@ -522,9 +522,8 @@ namespace Callerel.DataBatcherModuleItf
                 // Deserialize a byte array.
                 xmlTextReader = new XmlTextReader(new StringReader(buffer));
 
-                byte [] byteArray = new byte[0];
                 System.Xml.Serialization.XmlSerializer xmlSerializer =
-                    new System.Xml.Serialization.XmlSerializer(byteArray.GetType());
+                    new System.Xml.Serialization.XmlSerializer(typeof(byte[]));
                 // The memory stream is left open because a Bitmap needs its source stream for its
                 // whole lifetime.
                 return new Bitmap(new MemoryStream(
