@@ -1,206 +1,216 @@
 using System;
-using System.Xml;
-using  Callerel.DataBatcherModuleItf;
-
-namespace Callerel.FileSource
-{
-#region Source (base class)
+using System.Xml ;
+using System.Collections ;
+using Callerel.DataBatcherModuleItf;
+namespace Callerel.FileSource {
 	/// <summary>
-	/// Base class for file sources.
+	/// Ordered list of sources with one selected entry; Load keeps at most one source of each kind.
 	/// </summary>
-	internal abstract class Source
-	{
-		/// <summary>
-		/// Loads a source from the source element in the config file.
-		/// </summary>
-		public abstract void Load(XmlElement element);
-
-		/// <summary>
-		/// Saves the source as a child of the given source element in the config file.
-		/// </summary>
-		public abstract void Save(XmlDocument doc, XmlElement source);
-
-		/// <summary>
-		/// Searches this source for the given text.
-		/// </summary>
-		/// <returns>true if the string was found, false otherwise.</returns>
-		public abstract bool Find(string searchText);
-	}
-#endregion
-	
-#region ContainedFileSetSource
-	/// <summary>
-	/// Encapsulates a file set source that contains fileset itself.
-	/// </summary>
-	internal class ContainedFileSetSource : Source
-	{
-		/// <summary>
-		/// Never null: the constructor sets it and the FileSet setter rejects null, so Load, Save
-		/// and Find use it without checks.
-		/// </summary>
-		private FileSet m_fileSet;
+	internal class Sources : IEnumerable {
+		private bool m_loadedFileSource;
+		private bool m_loadedContainedSource;
+		private ArrayList m_sources;
+		private Source m_selectedSource;
+		
+		public Sources() {
+			m_sources = new ArrayList ();
+			m_selectedSource = null;
+		}
+		public IEnumerator GetEnumerator() {
+			return new SourceEnumerator(this);
+		}
+		
+		public int Count { get {
+			return m_sources.Count;
+		}
+		}
+		public Source this[int index] {get {
+			if ((index < 0 || index >= m_sources.Count)) {
+				throw new System.ArgumentOutOfRangeException("index");
+			}
+			return (Source) (m_sources[index]);
+		}
+		}
+		public Source SelectedSource { get {
+			return m_selectedSource;
+		}
+		}
 		
 		/// <summary>
-		/// Constructor.
+		/// The first source added becomes selected automatically; later additions leave the
+		/// selection unchanged.
 		/// </summary>
-		public ContainedFileSetSource()
-		{
-			m_fileSet = new FileSet();
-		}	
-		
+		public void AddSource(Source source) {
+			m_sources.Add(source);
+			if ((m_sources.Count == 1)) {
+				m_selectedSource = source;
+			}
+		}
+		public void SelectSource(int index) {
+			m_selectedSource = this[index];
+		}
+		public void SelectSource(Source source) {
+			m_selectedSource = source;
+		}
 		/// <summary>
-		/// The file set.
+		/// Returns how many Source elements threw while loading. An empty string clears everything
+		/// and returns 0; null throws.
 		/// </summary>
-		public FileSet FileSet
-		{
-			get{ return m_fileSet; }
+		public int Load(string xml) {
+			XmlDocument doc;
+			XmlNodeList nodeList;
+			int failCount;
 			
-			set
-			{ 
-				// Null is refused here, unlike FileSetFileSource.Pathname, which turns null into
-				// an empty string.
-				if( value == null )
-				{
-					throw new FileSourceException("The 'FileSet' property must not be set to null.");	
+			if ((xml == null)) {
+				throw new System.ArgumentNullException("xml");
+			}
+			// Cleared before parsing, so malformed XML leaves the collection empty rather than
+			// holding stale sources.
+			m_sources.Clear();
+			m_selectedSource = null;
+			if ((xml.Length == 0)) {
+				return 0;
+			}
+			doc = new XmlDocument();
+			doc.LoadXml(xml);
+			if ((doc.DocumentElement.Name != "Sources")) {
+				throw new FileSourceException("The name of the root element is invalid (should be \"Sources\").");
+			}
+			nodeList = (doc.DocumentElement.SelectNodes("Source"));
+			failCount = 0;
+			// Reset per load so duplicate detection in LoadNewSource applies only within this
+			// document.
+			m_loadedContainedSource = false;
+			m_loadedFileSource = false;
+			foreach (XmlNode node  in nodeList) {
+				if ((node is XmlElement)) {
+					Source source;
+					try {
+						source = LoadNewSource((node as XmlElement));
+						// A null result is a duplicate of an already loaded kind; it is skipped
+						// without counting as a failure.
+						if ((source== null)) {
+							continue;
+						}
+					} catch (Exception ) {
+						failCount = (failCount + 1);
+						continue;
+					}
+					m_sources.Add(source);
+					// Only the first source marked Selected wins; later marks are ignored.
+					if (((m_selectedSource == null) && Helper.StringToBool(((node as XmlElement).GetAttribute("Selected"))))) {
+						m_selectedSource = source;
+					}
 				}
-				
-				m_fileSet = value; 
 			}
+			// Falls back to the first loaded source when none was marked Selected.
+			if (((m_selectedSource == null) && (m_sources.Count > 0))) {
+				SelectSource(0);
+			}
+			return failCount;
 		}
-
-		/// <summary>
-		/// Loads a source from the source element in the config file.
-		/// </summary>
-		public override void Load(XmlElement element)
-		{
-			try
+		public string Save() {
+			XmlDocument doc;
+			int count;
+			
+			doc = new XmlDocument();
 			{
-				// The whole source element, including its own tag, is handed over as XML text, not
-				// just its children.
-				m_fileSet.Load(element.OuterXml);
-			}
-			catch( Exception ex )
-			{
-				// Any failure, whether from parsing or from FileSet, comes out as
-				// FileSourceException with only the message kept; the original exception type and
-				// stack are lost.
-				throw new FileSourceException(ex.Message);
+				XmlElement elem;
+				elem = doc.CreateElement("Sources");
+				doc.AppendChild(elem);
+				{
+					XmlAttribute attr;
+					attr = doc.CreateAttribute("Version");
+					attr.Value = "1.0";
+					(elem.Attributes).Append(attr);
+				}
+				for (count = 0; count < m_sources.Count; count = (count + 1)) {
+					XmlElement sourceElem;
+					sourceElem = doc.CreateElement("Source");
+					elem.AppendChild(sourceElem);
+					{
+						bool selected;
+						XmlAttribute attr;
+						// Reference comparison, so exactly the selected instance is written as
+						// True.
+						selected = System.Object.ReferenceEquals(m_selectedSource, (m_sources[count] as Source));
+						attr = doc.CreateAttribute("Selected");
+						attr.Value = selected.ToString ();
+						(sourceElem.Attributes).Append(attr);
+					}
+					(m_sources[count] as Source).Save(doc, sourceElem);
+				}
+				return doc.OuterXml;
 			}
 		}
 		
 		/// <summary>
-		/// Saves the source as a child of the given source element in the config file.
+		/// Only the first child element decides the source kind; returns null for a second source
+		/// of a kind already loaded.
 		/// </summary>
-		public override void Save(XmlDocument doc, XmlElement source)
-		{
-			// contained fileset file node... it's just a fileset.
-			source.InnerXml = m_fileSet.SaveToXmlDoc().OuterXml;
-		}
-
-		/// <summary>
-		/// Searches this source for the given text.
-		/// </summary>
-		/// <returns>true if the string was found, false otherwise.</returns>
-		public override bool Find(string searchText)
-		{
-			// An empty file set never matches, so Find returns false.
-			foreach( FileSetItem item in m_fileSet)
+		private Source LoadNewSource(XmlElement sourceElement) {
+			XmlElement elem;
+			elem = (sourceElement.FirstChild as XmlElement);
+			if ((elem == null)) {
+				throw new FileSourceException("The 'Source' element does not have a child element.");
+			}
 			{
-				// Ordinal case-insensitive match: culture rules play no part, so "FILE" finds
-				// "c:\file.txt".
-				if( item.Pathname.IndexOf(searchText, StringComparison.OrdinalIgnoreCase) >= 0 )
-				{
-					// The search string found in a pathname.
+				string name;
+				name = elem.Name;
+				if ((name == "DataBatcherFileSet")) {
+					ContainedFileSetSource result;
+					if ((m_loadedContainedSource)) {
+						return null;
+					}
+					result = new ContainedFileSetSource();
+					result.Load(elem);
+					m_loadedContainedSource = true;
+					return result;
+				}
+				if ((name == "FileSetFile")) {
+					FileSetFileSource result;
+					if ((m_loadedFileSource)) {
+						return null;
+					}
+					result = new FileSetFileSource();
+					result.Load(elem);
+					m_loadedFileSource = true;
+					return result;
+				}
+			}
+			throw new FileSourceException((("'" + elem.Name) 
+						+ "' is an unknown source."));
+		}
+		/// <summary>
+		/// Reads the live list, so changes to the collection during enumeration are seen rather
+		/// than detected.
+		/// </summary>
+		private class SourceEnumerator : IEnumerator {
+			private Sources m_sources;
+			private int m_position = -1;
+			
+			public SourceEnumerator(Sources sources)  {
+				m_sources = sources;
+			}
+			
+			public bool MoveNext() {
+				if ((m_position < (m_sources.Count - 1))) {
+					m_position = (m_position + 1);
 					return true;
 				}
+				return false;
 			}
-				
-			// The search string wasn't found.
-			return false;	
+			
+			public void Reset() {
+				m_position = -1;
+			}
+			
+			
+			public object Current { get {
+				return m_sources.m_sources[m_position];
+			}
+			}
 		}
 	}
-#endregion
-
-#region FileSetFileSource
-	/// <summary>
-	/// Encapsulates a file set file source.
-	/// </summary>
-	internal class FileSetFileSource : Source
-	{
-		private string m_pathname;
-		
-		/// <summary>
-		/// Constructor.
-		/// </summary>
-		public FileSetFileSource()
-		{
-			// Starts empty rather than null so Find and Save can use it straight away.
-			m_pathname = "";
-		}	
-		
-		/// <summary>
-		/// The file set's pathname.
-		/// </summary>
-		public string Pathname
-		{
-			get{ return m_pathname; }
-			
-			set
-			{ 
-				if( value == null )
-				{
-					// Null is stored as an empty string, keeping m_pathname non-null for Find and
-					// Save.
-					value = "";
-				}
-				
-				m_pathname = value; 
-			}
-		}
-
-		/// <summary>
-		/// Loads a source from the source element in the config file.
-		/// </summary>
-		public override void Load(XmlElement element)
-		{
-			// GetAttribute returns an empty string, not null, when the attribute is absent, so
-			// m_pathname stays non-null.
-			m_pathname = element.GetAttribute("Pathname");
-		}
-		
-		/// <summary>
-		/// Saves the source as a child of the given source element in the config file.
-		/// </summary>
-		public override void Save(XmlDocument doc, XmlElement source)
-		{
-			XmlElement fileset = doc.CreateElement("FileSetFile");
-			// The new FileSetFile element is appended, so calling Save twice on one source element
-			// leaves two children.
-			source.AppendChild(fileset);
-			
-			// pathname attribute
-			XmlAttribute pathnameAttribute = doc.CreateAttribute("Pathname");
-			pathnameAttribute.Value = m_pathname;
-			fileset.Attributes.Append(pathnameAttribute);
-		}
-
-		/// <summary>
-		/// Searches this source for the given text.
-		/// </summary>
-		/// <returns>true if the string was found, false otherwise.</returns>
-		public override bool Find(string searchText)
-		{
-			// An empty search text always matches here, since IndexOf of "" returns 0;
-			// FindInStepConfiguration filters that case out first.
-			if( m_pathname.IndexOf(searchText, StringComparison.OrdinalIgnoreCase) >= 0 )
-			{
-				// The search string found in a pathname.
-				return true;
-			}
-			
-			// The search string wasn't found.
-			return false;	
-		}
-	}
-#endregion
+	
 }
