@@ -59,8 +59,8 @@ namespace Callerel.FileSource {
 				try {
 					resolvedPathname = Helper.ResolveSpecialOrRelativePathname(pathname, services);
 				}
-				catch (Exception exception2) {
-					services.LogFatalErrorMessage("The FileSet file's pathname is invalid.  " + exception2.Message);
+				catch (Exception exception) {
+					services.LogFatalErrorMessage("The FileSet file's pathname is invalid.  " + exception.Message);
 					services.TerminateJob();
 					return null;
 				}
@@ -74,8 +74,8 @@ namespace Callerel.FileSource {
 					containedFileSet.LoadFromFile(resolvedPathname);
 					services.LogMessage(string.Format(CultureInfo.InvariantCulture, "Loaded a FileSet containing {0} items from the file.", containedFileSet.Count.ToString(CultureInfo.InvariantCulture)));
 				}
-				catch (Exception exception3) {
-					services.LogFatalErrorMessage("Failed to load the FileSet file.  " + exception3.Message);
+				catch (Exception exception) {
+					services.LogFatalErrorMessage("Failed to load the FileSet file.  " + exception.Message);
 					services.TerminateJob();
 					return null;
 				}

@@ -25,10 +25,10 @@ namespace Callerel.FileSource {
 		}
 		}
 		public Source this[int index] {get {
-			if ((index < 0 || index >= m_sources.Count)) {
+			if (index < 0 || index >= m_sources.Count) {
 				throw new System.ArgumentOutOfRangeException("index");
 			}
-			return (Source) (m_sources[index]);
+			return (Source) m_sources[index];
 		}
 		}
 		public Source SelectedSource { get {
@@ -42,7 +42,7 @@ namespace Callerel.FileSource {
 		/// </summary>
 		public void AddSource(Source source) {
 			m_sources.Add(source);
-			if ((m_sources.Count == 1)) {
+			if (m_sources.Count == 1) {
 				m_selectedSource = source;
 			}
 		}
@@ -61,50 +61,50 @@ namespace Callerel.FileSource {
 			XmlNodeList nodeList;
 			int failCount;
 			
-			if ((xml == null)) {
+			if (xml == null) {
 				throw new System.ArgumentNullException("xml");
 			}
 			// Cleared before parsing, so malformed XML leaves the collection empty rather than
 			// holding stale sources.
 			m_sources.Clear();
 			m_selectedSource = null;
-			if ((xml.Length == 0)) {
+			if (xml.Length == 0) {
 				return 0;
 			}
 			doc = new XmlDocument();
 			doc.LoadXml(xml);
-			if ((doc.DocumentElement.Name != "Sources")) {
+			if (doc.DocumentElement.Name != "Sources") {
 				throw new FileSourceException("The name of the root element is invalid (should be \"Sources\").");
 			}
-			nodeList = (doc.DocumentElement.SelectNodes("Source"));
+			nodeList = doc.DocumentElement.SelectNodes("Source");
 			failCount = 0;
 			// Reset per load so duplicate detection in LoadNewSource applies only within this
 			// document.
 			m_loadedContainedSource = false;
 			m_loadedFileSource = false;
-			foreach (XmlNode node  in nodeList) {
-				if ((node is XmlElement)) {
+			foreach (XmlNode node in nodeList) {
+				if (node is XmlElement) {
 					Source source;
 					try {
-						source = LoadNewSource((node as XmlElement));
+						source = LoadNewSource((XmlElement) node);
 						// A null result is a duplicate of an already loaded kind; it is skipped
 						// without counting as a failure.
-						if ((source== null)) {
+						if (source == null) {
 							continue;
 						}
 					} catch (Exception ) {
-						failCount = (failCount + 1);
+						failCount++;
 						continue;
 					}
 					m_sources.Add(source);
 					// Only the first source marked Selected wins; later marks are ignored.
-					if (((m_selectedSource == null) && Helper.StringToBool(((node as XmlElement).GetAttribute("Selected"))))) {
+					if (m_selectedSource == null && Helper.StringToBool(((XmlElement) node).GetAttribute("Selected"))) {
 						m_selectedSource = source;
 					}
 				}
 			}
 			// Falls back to the first loaded source when none was marked Selected.
-			if (((m_selectedSource == null) && (m_sources.Count > 0))) {
+			if (m_selectedSource == null && m_sources.Count > 0) {
 				SelectSource(0);
 			}
 			return failCount;
@@ -122,9 +122,9 @@ namespace Callerel.FileSource {
 					XmlAttribute attr;
 					attr = doc.CreateAttribute("Version");
 					attr.Value = "1.0";
-					(elem.Attributes).Append(attr);
+					elem.Attributes.Append(attr);
 				}
-				for (count = 0; count < m_sources.Count; count = (count + 1)) {
+				for (count = 0; count < m_sources.Count; count++) {
 					XmlElement sourceElem;
 					sourceElem = doc.CreateElement("Source");
 					elem.AppendChild(sourceElem);
@@ -133,12 +133,12 @@ namespace Callerel.FileSource {
 						XmlAttribute attr;
 						// Reference comparison, so exactly the selected instance is written as
 						// True.
-						selected = System.Object.ReferenceEquals(m_selectedSource, (m_sources[count] as Source));
+						selected = System.Object.ReferenceEquals(m_selectedSource, m_sources[count]);
 						attr = doc.CreateAttribute("Selected");
 						attr.Value = selected.ToString ();
-						(sourceElem.Attributes).Append(attr);
+						sourceElem.Attributes.Append(attr);
 					}
-					(m_sources[count] as Source).Save(doc, sourceElem);
+					((Source) m_sources[count]).Save(doc, sourceElem);
 				}
 				return doc.OuterXml;
 			}
@@ -150,16 +150,16 @@ namespace Callerel.FileSource {
 		/// </summary>
 		private Source LoadNewSource(XmlElement sourceElement) {
 			XmlElement elem;
-			elem = (sourceElement.FirstChild as XmlElement);
-			if ((elem == null)) {
+			elem = sourceElement.FirstChild as XmlElement;
+			if (elem == null) {
 				throw new FileSourceException("The 'Source' element does not have a child element.");
 			}
 			{
 				string name;
 				name = elem.Name;
-				if ((name == "DataBatcherFileSet")) {
+				if (name == "DataBatcherFileSet") {
 					ContainedFileSetSource result;
-					if ((m_loadedContainedSource)) {
+					if (m_loadedContainedSource) {
 						return null;
 					}
 					result = new ContainedFileSetSource();
@@ -167,9 +167,9 @@ namespace Callerel.FileSource {
 					m_loadedContainedSource = true;
 					return result;
 				}
-				if ((name == "FileSetFile")) {
+				if (name == "FileSetFile") {
 					FileSetFileSource result;
-					if ((m_loadedFileSource)) {
+					if (m_loadedFileSource) {
 						return null;
 					}
 					result = new FileSetFileSource();
@@ -178,8 +178,8 @@ namespace Callerel.FileSource {
 					return result;
 				}
 			}
-			throw new FileSourceException((("'" + elem.Name) 
-						+ "' is an unknown source."));
+			throw new FileSourceException("'" + elem.Name
+						+ "' is an unknown source.");
 		}
 		/// <summary>
 		/// Reads the live list, so changes to the collection during enumeration are seen rather
@@ -194,8 +194,8 @@ namespace Callerel.FileSource {
 			}
 			
 			public bool MoveNext() {
-				if ((m_position < (m_sources.Count - 1))) {
-					m_position = (m_position + 1);
+				if (m_position < m_sources.Count - 1) {
+					m_position++;
 					return true;
 				}
 				return false;
