@@ -77,17 +77,17 @@ namespace Callerel.FileSink
 		{
 			XmlElement element = doc.CreateElement("SaveFileSet");
 			action.AppendChild(element);
-			XmlAttribute a1 = doc.CreateAttribute("Pathname");
-			a1.Value = m_pathname;
-			XmlAttribute a2 = doc.CreateAttribute("Append");
+			XmlAttribute pathnameAttribute = doc.CreateAttribute("Pathname");
+			pathnameAttribute.Value = m_pathname;
+			XmlAttribute appendAttribute = doc.CreateAttribute("Append");
 			// bool.ToString writes "True" or "False". Load reads these back through
 			// Helper.StringToBool.
-			a2.Value = m_append.ToString();
-			XmlAttribute a3 = doc.CreateAttribute("Enabled");
-			a3.Value = m_enabled.ToString();
-			element.Attributes.Append(a1);
-			element.Attributes.Append(a2);
-			element.Attributes.Append(a3);
+			appendAttribute.Value = m_append.ToString();
+			XmlAttribute enabledAttribute = doc.CreateAttribute("Enabled");
+			enabledAttribute.Value = m_enabled.ToString();
+			element.Attributes.Append(pathnameAttribute);
+			element.Attributes.Append(appendAttribute);
+			element.Attributes.Append(enabledAttribute);
 		}
 		public override void Execute(IModuleRuntimeServices services, FileSet incomingFS)
 		{
@@ -245,15 +245,15 @@ namespace Callerel.FileSink
 		{
 			XmlElement element = doc.CreateElement("WriteFilenames");
 			action.AppendChild(element);
-			XmlAttribute a1 = doc.CreateAttribute("Pathname");
-			a1.Value = m_pathname;
-			XmlAttribute a2 = doc.CreateAttribute("Append");
-			a2.Value = m_append.ToString();
-			XmlAttribute a3 = doc.CreateAttribute("Enabled");
-			a3.Value = m_enabled.ToString();
-			element.Attributes.Append(a1);
-			element.Attributes.Append(a2);
-			element.Attributes.Append(a3);
+			XmlAttribute pathnameAttribute = doc.CreateAttribute("Pathname");
+			pathnameAttribute.Value = m_pathname;
+			XmlAttribute appendAttribute = doc.CreateAttribute("Append");
+			appendAttribute.Value = m_append.ToString();
+			XmlAttribute enabledAttribute = doc.CreateAttribute("Enabled");
+			enabledAttribute.Value = m_enabled.ToString();
+			element.Attributes.Append(pathnameAttribute);
+			element.Attributes.Append(appendAttribute);
+			element.Attributes.Append(enabledAttribute);
 		}
 		public override void Execute(IModuleRuntimeServices services, FileSet incomingFS)
 		{
