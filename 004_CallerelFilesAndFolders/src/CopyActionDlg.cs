@@ -22,7 +22,7 @@ namespace Callerel.FilesAndFolders
 		private System.Windows.Forms.RadioButton overwriteAlwaysRB;
 		private System.Windows.Forms.RadioButton overwriteNeverRB;
 		private System.Windows.Forms.RadioButton incomingFileSetRB;
-		private System.Windows.Forms.Button browseDestinationRB;
+		private System.Windows.Forms.Button browseDestinationBtn;
 		private System.Windows.Forms.RadioButton overwriteIfLaterRB;
 		private System.Windows.Forms.RadioButton sourceFilesRB;
 		private System.Windows.Forms.Label label1;
@@ -70,7 +70,7 @@ namespace Callerel.FilesAndFolders
             System.Resources.ResourceManager resources = new System.Resources.ResourceManager(typeof(CopyActionDlg));
             this.groupBox3 = new System.Windows.Forms.GroupBox();
             this.label1 = new System.Windows.Forms.Label();
-            this.browseDestinationRB = new System.Windows.Forms.Button();
+            this.browseDestinationBtn = new System.Windows.Forms.Button();
             this.destinationPathTB = new System.Windows.Forms.TextBox();
             this.groupBox4 = new System.Windows.Forms.GroupBox();
             this.overwriteAlwaysRB = new System.Windows.Forms.RadioButton();
@@ -93,7 +93,7 @@ namespace Callerel.FilesAndFolders
             // groupBox3
             // 
             this.groupBox3.Controls.Add(this.label1);
-            this.groupBox3.Controls.Add(this.browseDestinationRB);
+            this.groupBox3.Controls.Add(this.browseDestinationBtn);
             this.groupBox3.Controls.Add(this.destinationPathTB);
             this.groupBox3.Controls.Add(this.groupBox4);
             this.groupBox3.Location = new System.Drawing.Point(8, 304);
@@ -112,14 +112,14 @@ namespace Callerel.FilesAndFolders
             this.label1.Text = "&Path:";
             this.label1.TextAlign = System.Drawing.ContentAlignment.MiddleLeft;
             // 
-            // browseDestinationRB
+            // browseDestinationBtn
             // 
-            this.browseDestinationRB.Location = new System.Drawing.Point(536, 19);
-            this.browseDestinationRB.Name = "browseDestinationRB";
-            this.browseDestinationRB.Size = new System.Drawing.Size(24, 23);
-            this.browseDestinationRB.TabIndex = 2;
-            this.browseDestinationRB.Text = "...";
-            this.browseDestinationRB.Click += new System.EventHandler(this.browseDestinationRB_Click);
+            this.browseDestinationBtn.Location = new System.Drawing.Point(536, 19);
+            this.browseDestinationBtn.Name = "browseDestinationBtn";
+            this.browseDestinationBtn.Size = new System.Drawing.Size(24, 23);
+            this.browseDestinationBtn.TabIndex = 2;
+            this.browseDestinationBtn.Text = "...";
+            this.browseDestinationBtn.Click += new System.EventHandler(this.browseDestinationBtn_Click);
             // 
             // destinationPathTB
             // 
@@ -384,7 +384,7 @@ namespace Callerel.FilesAndFolders
         }
 
 
-        private void browseDestinationRB_Click(object sender, System.EventArgs e)
+        private void browseDestinationBtn_Click(object sender, System.EventArgs e)
         {
             FolderBrowserDialog browserDialog = null;
             try

@@ -505,14 +505,14 @@ namespace Callerel.FilesAndFolders
                 // Late binding through the ProgID avoids a compile-time reference to Windows
                 // Script Host; passing true makes a missing registration throw instead of
                 // returning null.
-                Type ShellObject = Type.GetTypeFromProgID("WScript.Shell", true);
-                shell = Activator.CreateInstance(ShellObject);
-                link = ShellObject.InvokeMember("CreateShortcut", BindingFlags.Public | BindingFlags.InvokeMethod, null, shell, new object[] { shortcutPath });
-                Type LinkType = link.GetType();
-                LinkType.InvokeMember("TargetPath", BindingFlags.Public | BindingFlags.SetProperty, null, link, new object[] { targetPath });
+                Type shellType = Type.GetTypeFromProgID("WScript.Shell", true);
+                shell = Activator.CreateInstance(shellType);
+                link = shellType.InvokeMember("CreateShortcut", BindingFlags.Public | BindingFlags.InvokeMethod, null, shell, new object[] { shortcutPath });
+                Type linkType = link.GetType();
+                linkType.InvokeMember("TargetPath", BindingFlags.Public | BindingFlags.SetProperty, null, link, new object[] { targetPath });
                 // Window style 1 opens the target in a normal window.
-                LinkType.InvokeMember("WindowStyle", BindingFlags.Public | BindingFlags.SetProperty, null, link, new object[] { 1 });
-                LinkType.InvokeMember("Save", BindingFlags.Public | BindingFlags.InvokeMethod, null, link, new object[0] { });
+                linkType.InvokeMember("WindowStyle", BindingFlags.Public | BindingFlags.SetProperty, null, link, new object[] { 1 });
+                linkType.InvokeMember("Save", BindingFlags.Public | BindingFlags.InvokeMethod, null, link, new object[0] { });
             }
             finally
             {
