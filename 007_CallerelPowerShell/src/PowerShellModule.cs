@@ -517,7 +517,7 @@ namespace Callerel.PowerShell
                     try
                     {
                         services.StartLogActivity("Checking the syntax of the specified PowerShell script");
-                        var sbTest = invoker.NewScriptBlock(scriptText);
+                        invoker.NewScriptBlock(scriptText);
                         services.LogMessage("The syntax of the script is OK.");
                     }
                     catch (RuntimeException syntaxEx)
