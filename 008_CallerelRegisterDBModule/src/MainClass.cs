@@ -270,7 +270,7 @@ namespace Callerel.RegisterDBModule
 							if (m_storeRelativePathnames)
 							{
 								// Convert assembly pathnames into relative pathnames
-								// (16 = directory attribute, 0 = normal file)
+								// (from a directory to a normal file, whose attributes are 0)
 
 								StringBuilder sb = new StringBuilder(260);
                                 
@@ -278,7 +278,7 @@ namespace Callerel.RegisterDBModule
 								// path on another drive, the absolute pathname is kept. Example:
 								// folder C:\App with C:\App\Mods\a.dll gives ".\Mods\a.dll", which
 								// is then trimmed to "Mods\a.dll".
-								int result = PathRelativePathTo(sb, folder, 16u, newModule.ConfigAssemblyPath, 0u);
+								int result = PathRelativePathTo(sb, folder, (uint)FileAttributes.Directory, newModule.ConfigAssemblyPath, 0u);
 								if (result == 1)
 								{
 									string relPathname = sb.ToString();
@@ -296,7 +296,7 @@ namespace Callerel.RegisterDBModule
 								// the config result.
 								sb = new StringBuilder(260);
                                 
-								result = PathRelativePathTo(sb, folder, 16u, newModule.RuntimeAssemblyPath, 0u);
+								result = PathRelativePathTo(sb, folder, (uint)FileAttributes.Directory, newModule.RuntimeAssemblyPath, 0u);
 								if (result == 1)
 								{
 									string relPathname = sb.ToString();

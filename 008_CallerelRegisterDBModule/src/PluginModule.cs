@@ -980,15 +980,15 @@ namespace Callerel.RegisterDBModule
 
             // Create an instance of the configuration type.
 
-            object oConfigType = null;
+            object oConfigObject = null;
 
             try
             {
                 // CreateInstance returns null when no type with this name exists. The exception
                 // thrown for that case is caught just below and wrapped with the type name.
-                oConfigType = oConfigAssembly.CreateInstance(configTypeName);
+                oConfigObject = oConfigAssembly.CreateInstance(configTypeName);
 
-                if (oConfigType == null)
+                if (oConfigObject == null)
                 {
                     throw (new RegisterDBModuleException("The type " +
                         "doesn't exist in the configuration assembly.") );
@@ -1012,7 +1012,7 @@ namespace Callerel.RegisterDBModule
             {
                 // The cast throws InvalidCastException when the type does not implement the
                 // interface. It is caught and reported by interface name.
-                oModuleConfig = (IModuleConfig)oConfigType;
+                oModuleConfig = (IModuleConfig)oConfigObject;
             }
 
             catch
@@ -1048,13 +1048,13 @@ namespace Callerel.RegisterDBModule
 
                 // Create an instance of the runtime type.
 
-                object oRuntimeType = null;
+                object oRuntimeObject = null;
 
                 try
                 {
-                    oRuntimeType = oRuntimeAssembly.CreateInstance(runtimeTypeName);
+                    oRuntimeObject = oRuntimeAssembly.CreateInstance(runtimeTypeName);
 
-                    if (oRuntimeType == null)
+                    if (oRuntimeObject == null)
                     {
                         throw (new RegisterDBModuleException("The type " +
                             "doesn't exist in the runtime assembly."));
@@ -1072,7 +1072,7 @@ namespace Callerel.RegisterDBModule
 
                 try
                 {
-                    oModuleRuntime = (IModuleRuntime)oRuntimeType;
+                    oModuleRuntime = (IModuleRuntime)oRuntimeObject;
                 }
 
                 catch
@@ -1198,9 +1198,9 @@ namespace Callerel.RegisterDBModule
 
                 // Both icons are taken only from the configuration assembly. The runtime type is
                 // never asked for one.
-                string sildStrResourceName32 = oModuleConfig.Icon32ResourceName;
+                string sResourceName32 = oModuleConfig.Icon32ResourceName;
 
-                if (sildStrResourceName32 != null && sildStrResourceName32.Length > 0)
+                if (sResourceName32 != null && sResourceName32.Length > 0)
                 {
                     // Get the icon bitmap stream from the configuration
                     // assembly.
@@ -1212,7 +1212,7 @@ namespace Callerel.RegisterDBModule
                         // GetManifestResourceStream returns null for a resource name that does not
                         // exist. In that case the icon is silently left empty, with no error.
                         oStream = oConfigAssembly.GetManifestResourceStream(
-                            sildStrResourceName32);
+                            sResourceName32);
                     }
 
                     catch(Exception oException)
@@ -1244,7 +1244,7 @@ namespace Callerel.RegisterDBModule
                                 InvariantCulture,
                                 "The configuration assembly's manifest " +
                                 "resource '{0}' doesn't contain a bitmap.",
-                                sildStrResourceName32) ) );
+                                sResourceName32) ) );
                         }
 
                         if (oBitmap != null)
@@ -1262,7 +1262,7 @@ namespace Callerel.RegisterDBModule
                                     InvariantCulture,
                                     "The configuration assembly's manifest " +
                                     "resource '{0}' doesn't contain a 32x32 " +
-                                    "bitmap.", sildStrResourceName32) ) );
+                                    "bitmap.", sResourceName32) ) );
                             }
 
                             sIcon32 = Helper.ConvertBitmapToString(oBitmap);
@@ -1291,9 +1291,9 @@ namespace Callerel.RegisterDBModule
                 string sIcon16 = null;
 
                 // This follows the same steps as the 32x32 icon, but requires an exact 16x16 size.
-                string sldStrResourceName16 = oModuleConfig.Icon16ResourceName;
+                string sResourceName16 = oModuleConfig.Icon16ResourceName;
 
-                if (sldStrResourceName16 != null && sldStrResourceName16.Length > 0)
+                if (sResourceName16 != null && sResourceName16.Length > 0)
                 {
                     // Get the icon bitmap stream from the configuration
                     // assembly.
@@ -1303,7 +1303,7 @@ namespace Callerel.RegisterDBModule
                     try
                     {
                         oStream = oConfigAssembly.GetManifestResourceStream(
-                            sldStrResourceName16);
+                            sResourceName16);
                     }
 
                     catch(Exception oException)
@@ -1335,7 +1335,7 @@ namespace Callerel.RegisterDBModule
                                 InvariantCulture,
                                 "The configuration assembly's manifest " +
                                 "resource '{0}' doesn't contain a bitmap.",
-                                sldStrResourceName16) ) );
+                                sResourceName16) ) );
                         }
 
                         if (oBitmap != null)
@@ -1351,7 +1351,7 @@ namespace Callerel.RegisterDBModule
                                     InvariantCulture,
                                     "The configuration assembly's manifest " +
                                     "resource '{0}' doesn't contain a 16x16 " +
-                                    "bitmap.", sldStrResourceName16) ) );
+                                    "bitmap.", sResourceName16) ) );
                             }
 
                             sIcon16 = Helper.ConvertBitmapToString(oBitmap);
