@@ -1,11 +1,7 @@
 using System;
-using System.ComponentModel;
 using System.Diagnostics;
 using System.Globalization;
 using System.IO;
-using System.Reflection;
-using System.Reflection.Emit;
-using System.Resources;
 using System.Text.RegularExpressions;
 
 using Callerel.DataBatcherModuleItf;
